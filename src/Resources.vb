@@ -3,9 +3,9 @@ Namespace My.Resources
     ''' プロジェクトのリソース（DorlaLin.ico は埋め込みリソース）
     ''' </summary>
     Friend Module Resources
-        Friend ReadOnly Property DorlaLin As System.Drawing.Icon
+        Friend ReadOnly Property DorlaLin As Icon
             Get
-                Return New System.Drawing.Icon(GetType(Resources).Assembly.GetManifestResourceStream("BluetoothChecker.DorlaLin.ico"))
+                Return New Icon(GetType(Resources).Assembly.GetManifestResourceStream("BluetoothChecker.DorlaLin.ico"))
             End Get
         End Property
     End Module

@@ -87,8 +87,14 @@ Public Class RadioTests
         Click(form.ButtonGetDetail)
         Assert.Equal("", Log())
 
-        form.ButtonNotPaired.PerformClick()
+        Click(form.ButtonNotPaired)
         Dim scanned = Log()
+        Click(form.ButtonGetDetail)
+        Assert.Equal(scanned, Log())
+
+        ' The click after a scan, before the window is idle, is dropped.
+        form.ButtonNotPaired.PerformClick()
+        scanned = Log()
         form.ComboBoxDeviceName.SelectedItem = "Headphones"
         form.ButtonGetDetail.PerformClick()
         Assert.Equal(scanned, Log())
