@@ -134,22 +134,22 @@ static void fill_device(BLUETOOTH_DEVICE_INFO *info, const entry *e)
     copy_name(info->szName, e->name);
 }
 
-static int radio_mode(void)
+/* Reads the file's first radio into *radio; returns 0 when there is none. */
+static int first_radio(entry *radio)
 {
     entry *radios;
-    int mode = read_entries("radio", &radios) ? radios[0].mode : 0;
+    int count = read_entries("radio", &radios);
+    if (count) *radio = radios[0];
     free(radios);
-    return mode;
+    return count > 0;
 }
 
 API void *BluetoothFindFirstRadio(void *params, void **phRadio)
 {
-    entry *radios;
-    int count = read_entries("radio", &radios);
-    free(radios);
+    entry radio;
     (void)params;
-    *phRadio = count ? (void *)1 : NULL;
-    if (!count) errno = ERROR_NO_MORE_ITEMS;
+    *phRadio = first_radio(&radio) ? (void *)1 : NULL;
+    if (!*phRadio) errno = ERROR_NO_MORE_ITEMS;
     return *phRadio;
 }
 
@@ -157,20 +157,27 @@ API int BluetoothFindRadioClose(void *hFind) { (void)hFind; return 1; }
 
 API uint32_t BluetoothGetRadioInfo(void *hRadio, BLUETOOTH_RADIO_INFO *info)
 {
-    entry *radios;
-    int count = read_entries("radio", &radios);
+    entry radio;
     (void)hRadio;
-    if (count) {
-        info->address = radios[0].address;
-        copy_name(info->szName, radios[0].name);
-    }
-    free(radios);
-    return count ? 0 : ERROR_NOT_FOUND;
+    if (!first_radio(&radio)) return ERROR_NOT_FOUND;
+    info->address = radio.address;
+    copy_name(info->szName, radio.name);
+    return 0;
 }
 
-API int BluetoothIsDiscoverable(void *hRadio) { (void)hRadio; return radio_mode() == 2; }
+API int BluetoothIsDiscoverable(void *hRadio)
+{
+    entry radio;
+    (void)hRadio;
+    return first_radio(&radio) && radio.mode == 2;
+}
 
-API int BluetoothIsConnectable(void *hRadio) { (void)hRadio; return radio_mode() >= 1; }
+API int BluetoothIsConnectable(void *hRadio)
+{
+    entry radio;
+    (void)hRadio;
+    return first_radio(&radio) && radio.mode >= 1;
+}
 
 API int BluetoothFindNextDevice(void *hFind, BLUETOOTH_DEVICE_INFO *info)
 {
