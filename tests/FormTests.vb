@@ -7,7 +7,7 @@ Imports System.Text
 Public Class FormTests
     Implements IDisposable
 
-    Private Const Separator As String = "--------------------"
+    Friend Const Separator As String = "--------------------"
 
     Public Sub New()
         File.Delete(LogPath)

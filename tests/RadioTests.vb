@@ -48,7 +48,7 @@ Public Class RadioTests
         Assert.Contains("MSG:未ペアリング", Log())
         Assert.Contains("DEVICE_ADDR(3):0025DB445566", Log())
         Assert.DoesNotContain("Mouse", Log())
-        Assert.EndsWith("--------------------" & Environment.NewLine, Log())
+        Assert.EndsWith(FormTests.Separator & Environment.NewLine, Log())
         Assert.Equal({"Headphones", "Phone"}, form.ComboBoxDeviceName.Items.Cast(Of String)())
         Assert.True(form.ButtonNotPaired.Enabled)
     End Sub
@@ -59,7 +59,7 @@ Public Class RadioTests
         GetType(BluetoothRadio).GetField("s_default", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
         File.WriteAllText(devicesFile, "")
         Click(form.ButtonNotPaired)
-        Assert.Contains("MSG: 無線機が見つかりません。" & Environment.NewLine & "--------------------", Log())
+        Assert.Contains("MSG: 無線機が見つかりません。" & Environment.NewLine & FormTests.Separator, Log())
         Assert.DoesNotContain("DEVICE", Log())
         Assert.True(form.ButtonNotPaired.Enabled And form.ButtonPaired.Enabled And form.ButtonGetDetail.Enabled And form.ButtonLogClear.Enabled)
     End Sub
@@ -105,6 +105,6 @@ Public Class RadioTests
         Dim headset = "MSG:対象デバイス詳細" & Environment.NewLine & "DEVICE:AudioVideoHeadset" & Environment.NewLine &
             "MAJOR_DEVICE:AudioVideoUnclassified" & Environment.NewLine & "SERVICE:Rendering, Audio" & Environment.NewLine
         Assert.Equal("MSG:対象デバイス名" & Environment.NewLine & "TARGET_DEVICE:Headphones" & Environment.NewLine &
-            headset & headset & "--------------------" & Environment.NewLine, details)
+            headset & headset & FormTests.Separator & Environment.NewLine, details)
     End Sub
 End Class
