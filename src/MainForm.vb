@@ -4,6 +4,7 @@ Public Class MainForm
     Private targetDeviceName As String '対象デバイス名
     Private logFileName As String 'ログファイル名
     Private isProcessing As Boolean
+    Private isLogUnread As Boolean 'ログ読込失敗フラグ（終了時に上書きしない）
     Private processTarget As Integer '処理対象（0=未ペアリング,1=ペアリング済み）
     Private TargetNotPaired As Integer = 0 '処理対象:未ペアリング
     Private TargetPaired As Integer = 1 '処理対象:ペアリング済み
@@ -59,7 +60,7 @@ Public Class MainForm
             '-------------------------------------------------
             If IO.File.Exists(logFileName) = True Then
                 'ログ全部を取得
-                allLog = IO.File.ReadAllText(logFileName, System.Text.Encoding.UTF8)
+                allLog = IO.File.ReadAllText(logFileName, New System.Text.UTF8Encoding(False, True))
                 ' The limit counts characters, not bytes; in UTF-8 the file can be larger than
                 ' this.
                 If allLog.Length > MaxLogSize Then
@@ -96,16 +97,19 @@ Public Class MainForm
                 End If
             End If
         Catch ex As Exception
+            ' A log that could not be read is not saved over on close.
+            isLogUnread = True
+            AppendLog("ERR:" & Replace(ex.Message, Environment.NewLine, Space(1)))
         End Try
     End Sub
 
     '[ペアリング済]ボタン処理
     Private Sub ButtonPaired_Click(sender As Object, e As EventArgs) Handles ButtonPaired.Click
-        Dim client As New BluetoothClient
         Dim radio As BluetoothRadio '無線機
         Dim chk As Boolean = False
 
         If isProcessing = True Then Exit Sub '処理中なら処理しない
+        Dim client As New BluetoothClient
         Try
             ' Removed here and added back in Finally so each button keeps exactly one handler; an
             ' unbalanced pair would run the handler twice or not at all.
@@ -233,6 +237,7 @@ Public Class MainForm
 
             '削除
             IO.File.Delete(logFileName)
+            isLogUnread = False
         Catch ex As Exception
             Exit Sub
         End Try
@@ -250,11 +255,11 @@ Public Class MainForm
 
     '[未ペアリング]ボタン処理
     Private Sub ButtonNotPaired_Click(sender As Object, e As EventArgs) Handles ButtonNotPaired.Click
-        Dim client As New BluetoothClient
         Dim radio As BluetoothRadio '無線機
         Dim chk As Boolean = False
 
         If isProcessing = True Then Exit Sub '処理中なら処理しない
+        Dim client As New BluetoothClient
 
         Try
             RemoveHandler ButtonPaired.Click, AddressOf ButtonPaired_Click
@@ -443,8 +448,8 @@ Public Class MainForm
     Private Sub MainForm_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
         Try
             'ログファイル保存
-            If TextBoxBuffer.Text.Length > 0 Then
-                ' An empty box leaves any existing file untouched.
+            If TextBoxBuffer.Text.Length > 0 And isLogUnread = False Then
+                ' An empty box, or a log that could not be read, leaves the existing file untouched.
                 IO.File.WriteAllText(logFileName, TextBoxBuffer.Text, System.Text.Encoding.UTF8)
             End If
         Catch ex As Exception
