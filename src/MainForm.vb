@@ -351,7 +351,7 @@ Public Class MainForm
 
     '[詳細取得]ボタン処理
     Private Sub ButtonGetDetail_Click(sender As Object, e As EventArgs) Handles ButtonGetDetail.Click
-        Dim nnn As ClassOfDevice
+        Dim deviceClass As ClassOfDevice
         Dim putflg As Boolean = False '出力判定
 
         If isProcessing = True Then Exit Sub '処理中なら処理しない
@@ -382,11 +382,11 @@ Public Class MainForm
 
                     For Each info In notPairedDevices
                         If String.Equals(info.DeviceName, targetDeviceName) = True Then
-                            nnn = info.ClassOfDevice
+                            deviceClass = info.ClassOfDevice
                             AppendLog("MSG:対象デバイス詳細")
-                            AppendLog("DEVICE:" & nnn.Device.ToString)
-                            AppendLog("MAJOR_DEVICE:" & nnn.MajorDevice.ToString)
-                            AppendLog("SERVICE:" & nnn.Service.ToString)
+                            AppendLog("DEVICE:" & deviceClass.Device.ToString)
+                            AppendLog("MAJOR_DEVICE:" & deviceClass.MajorDevice.ToString)
+                            AppendLog("SERVICE:" & deviceClass.Service.ToString)
                             putflg = True
                         End If
                     Next
@@ -414,11 +414,11 @@ Public Class MainForm
                             If info.Authenticated = False Then
                                 AppendLog("MSG:対象とペアリングしていません。")
                             End If
-                            nnn = info.ClassOfDevice
+                            deviceClass = info.ClassOfDevice
                             AppendLog("MSG:対象デバイス詳細")
-                            AppendLog("DEVICE:" & nnn.Device.ToString)
-                            AppendLog("MAJOR_DEVICE:" & nnn.MajorDevice.ToString)
-                            AppendLog("SERVICE:" & nnn.Service.ToString)
+                            AppendLog("DEVICE:" & deviceClass.Device.ToString)
+                            AppendLog("MAJOR_DEVICE:" & deviceClass.MajorDevice.ToString)
+                            AppendLog("SERVICE:" & deviceClass.Service.ToString)
                             putflg = True
                         End If
                     Next
