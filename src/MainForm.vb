@@ -27,7 +27,7 @@ Public Class MainForm
 
 
             isProcessing = False '処理中フラグクリア
-            processTarget = 0
+            processTarget = TargetNotPaired
 
             Dim allLog As String = ""
             Dim tailLog As String = ""
