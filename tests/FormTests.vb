@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Text
 
 ''' <summary>
-''' Jobs 1, 2 and 6: the window, the log kept across runs, and クリア, through the real MainForm.
+''' The window, the log kept across runs, and クリア, through the real MainForm.
 ''' </summary>
 Public Class FormTests
     Implements IDisposable

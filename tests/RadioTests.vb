@@ -2,7 +2,7 @@ Imports System.IO
 Imports InTheHand.Net.Bluetooth
 
 ''' <summary>
-''' Jobs 3, 4 and 5 through the real MainForm and its buttons, over the radio stand-in (stubs/bluetooth),
+''' 未ペアリング, ペアリング済 and 詳細取得 through the real MainForm and its buttons, over the radio stand-in (stubs/bluetooth),
 ''' each test with its own stand-in file.
 ''' </summary>
 Public Class RadioTests
